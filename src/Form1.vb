@@ -52,13 +52,14 @@ Public Class Form1
             End If
             'need to replace the ampersand when it's part of the text
             If Not strLine.StartsWith("&") Then
-                ' Escape "&" before "<" and ">", or the entities added below would become
+                ' Escape "&" before "<", ">" and the double quote, or the entities added below would become
                 ' "&amp;lt;". Shortcut lines are left unescaped so their leading "&" still marks
                 ' them in the parse loop.
                 strLine = strLine.Replace("&", "&amp;")
             End If
             strLine = strLine.Replace("<", "&lt;")
             strLine = strLine.Replace(">", "&gt;")
+            strLine = strLine.Replace("""", "&quot;")
             alistCleanData.Add(strLine)
         Next nLn
 
@@ -111,6 +112,8 @@ Public Class Form1
             End If
         Loop
 
+        ' Flush the last item, which may have no "-" line after it.
+        mstrXML.Append(BuildItemElement(strTitle, strShortcut, strText))
         mstrXML.Append("</folder>" & vbCrLf)
         mstrXML.Append("</fast_typing_data_file>" & vbCrLf)
     End Sub

@@ -57,11 +57,12 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub EscapesAmpersandAndAngleBracketsInText()
-        Dim doc As XmlDocument = Convert("(Work)", "[A & <B>]", "'x & <y>'", "-")
-        Dim item As XmlElement = doc.SelectSingleNode("//item")
-        Assert.Equal("A & <B>", item.GetAttribute("title"))
-        Assert.Equal("x & <y>", item.SelectSingleNode("text").InnerText.Trim())
+    Public Sub EscapesAmpersandAngleBracketsAndQuotesInText()
+        Dim doc As XmlDocument = Convert("(W""rk)", "{S""b}", "[A & <B> ""C""]", "'x & <y> ""z""'", "-", "{-}")
+        Assert.Equal("W""rk", doc.SelectSingleNode("/fast_typing_data_file/folder/@title").Value)
+        Dim item As XmlElement = doc.SelectSingleNode("//folder[@title='S""b']/item")
+        Assert.Equal("A & <B> ""C""", item.GetAttribute("title"))
+        Assert.Equal("x & <y> ""z""", item.SelectSingleNode("text").InnerText.Trim())
     End Sub
 
     <Fact>
@@ -69,6 +70,14 @@ Public Class Form1Tests
         Dim doc As XmlDocument = Convert("(Work)", "{Sub}", "[Inner]", "'x'", "{-}", "[After]", "-")
         Assert.NotNull(doc.SelectSingleNode("/fast_typing_data_file/folder/folder[@title='Sub']/item[@title='Inner']"))
         Assert.NotNull(doc.SelectSingleNode("/fast_typing_data_file/folder/item[@title='After']"))
+    End Sub
+
+    <Fact>
+    Public Sub LastItemWithoutEndLineIsKept()
+        Dim doc As XmlDocument = Convert("(Work)", "[First]", "'a'", "-", "[Last]", "&l&", "'b'")
+        Dim last As XmlElement = doc.SelectSingleNode("/fast_typing_data_file/folder/item[@title='Last']")
+        Assert.Equal("l", last.GetAttribute("shortcut"))
+        Assert.Equal("b", last.SelectSingleNode("text").InnerText.Trim())
     End Sub
 
     <Fact>
