@@ -122,15 +122,15 @@ Public Class Form1
     ''' ByRef lets this clear the caller's title, shortcut and text. When all three are empty it
     ''' returns an empty string, so repeated flushes add nothing.
     ''' </summary>
-    Private Function BuildItemElement(ByRef t As String, ByRef s As String, ByRef text As String) As String
+    Private Function BuildItemElement(ByRef title As String, ByRef shortcut As String, ByRef text As String) As String
         Dim strFormatted As String = String.Empty
 
-        If t <> String.Empty Then
-            strFormatted &= "<item title=""" & t & """"
+        If title <> String.Empty Then
+            strFormatted &= "<item title=""" & title & """"
         End If
 
-        If s <> String.Empty Then
-            strFormatted &= " shortcut=""" & s & """"
+        If shortcut <> String.Empty Then
+            strFormatted &= " shortcut=""" & shortcut & """"
         End If
 
         If strFormatted <> String.Empty Then
@@ -145,8 +145,8 @@ Public Class Form1
             strFormatted &= "</item>" & vbCrLf
         End If
 
-        t = String.Empty
-        s = String.Empty
+        title = String.Empty
+        shortcut = String.Empty
         text = String.Empty
 
         Return strFormatted
